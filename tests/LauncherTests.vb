@@ -94,11 +94,8 @@ Public Class LauncherTests
 
     <Fact>
     Public Sub ReaderSkipsSectionsAndCommentsAndReadsAbsentKeysAsEmpty()
-        Dim ini As New ClassIniTora3(Write("c.ini", "[tora3]" & vbLf & ";User=comment" & vbLf & " user = bob " & vbLf & "AppName=A=B" & vbLf))
-        Assert.Equal("bob", ini.sUser)
-        Assert.Equal("A=B", ini.sAppName)
-        Assert.Equal("", ini.sList1)
-        Assert.Equal(0, ini.nOffline)
+        Dim ini As New ClassIniTora3(Write("c.ini", "[tora3]" & vbLf & ";User=x" & vbLf & " user = b=c " & vbLf))
+        Assert.Equal({"b=c", "", "0"}, {ini.sUser, ini.sList1, ini.nOffline.ToString()})
     End Sub
 
     Friend Shared Function Md5(ByVal text As String) As String
