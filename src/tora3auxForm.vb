@@ -162,7 +162,7 @@ Public Class tora3auxForm
                     Dim envUpd As Process = Process.Start(System.IO.Path.GetDirectoryName(Application.ExecutablePath()) & "\FileDownload.exe", String.Format("""MyConf:{0}""", myConf))
                     ' Launch waits until the downloader process has finished.
                     envUpd.WaitForExit()
-                    isSuccess = (envUpd.ExitCode <> 0)
+                    isSuccess = (envUpd.ExitCode = 0)
                     envUpd.Dispose()
                     envUpd = Nothing
                 End If

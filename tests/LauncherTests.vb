@@ -69,6 +69,11 @@ Public Class LauncherTests
         Run("""MyConf:" & conf & """ MyConf:NoExec a")
         Assert.True(File.Exists(Path.Combine(Dir, "new dir", "got.txt")))
         Assert.Null(Started("app"))
+
+        File.Delete(Path.Combine(Dir, "new dir", "got.txt"))
+        File.Delete(Path.Combine(Dir, "server", "new dir", "got.txt"))
+        Run("""MyConf:" & conf & """")
+        Assert.Null(Started("app"))
     End Sub
 
     <Fact>

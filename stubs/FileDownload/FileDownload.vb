@@ -1,7 +1,7 @@
 'Stand-in for the product's downloader FileDownload.exe, which is not part of this project.
 'Started by tora3aux.exe as FileDownload.exe "MyConf:<config>", it reads the update lists with
 'ModuleUpdate, checks its own folder (that of tora3aux.exe) and downloads each file that needs an
-'update from the folder of the List1 address. Exit code: 1 when all went well, 0 when a step failed.
+'update from the folder of the List1 address. Exit code: 0 when all went well, 1 when a step failed.
 Imports System.IO
 Imports System.Net
 
@@ -23,10 +23,10 @@ Module FileDownload
                     client.DownloadFile(New Uri(New Uri(ini.sList1), name.Replace("\", "/")), target)
                 Next
             End Using
-            Return 1
+            Return 0
         Catch ex As Exception
             Console.Error.WriteLine(ex.Message)
-            Return 0
+            Return 1
         End Try
     End Function
 
