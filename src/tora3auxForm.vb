@@ -22,12 +22,9 @@ Public Class tora3auxForm
         'UpdatePrg処理関連変数の定義
         Dim FilesUpToDate As New Stack
         Dim FilesNeedUpdate As New Stack
-        Dim FldOutUseTbl As Stack
-        Dim FldNoUseTbl As Stack
+        Dim FldOutUseTbl As New Stack
+        Dim FldNoUseTbl As New Stack
         Dim FldChgProv As New Stack
-
-        FldNoUseTbl = New Stack
-        FldOutUseTbl = New Stack
 
         'フォルダ名称変更情報ファイルを取得する処理
         If File.Exists(Application.StartupPath & "\upd_fld.ini") Then
@@ -49,8 +46,6 @@ Public Class tora3auxForm
             'フォルダ名称の変更を反映
             updDir = Application.StartupPath() & "\" & iniFld.sUpdaterDir
         End If
-
-        myConf = Nothing
 
         'コンフィグファイルを取得（2010/09/04 ファイルのリネームに対応, Tora3 の場合）
         If File.Exists(updDir & "\tora3.ini") Then
